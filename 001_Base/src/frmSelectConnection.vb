@@ -184,6 +184,8 @@ Public Class frmSelectConnection
         wiflyObj.OnGetIpAndMac = New UpdateMessageHandler(AddressOf OnGetIpAndMac)
         wiflyObj.Start()
 
+        ' The first field to get focus selects its connection mode, so it is the chosen mode's.
+        If rdNetwork.Checked Then ActiveControl = txtIP
     End Sub
 
     Private Sub frmSelectConnection_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing

@@ -7,7 +7,7 @@ Partial Public Class CaltaDex
         ''' Tries the current rate, then 57600, then 9600. On success the port is left at the rate
         ''' that answered; on failure it is left at 9600 and False is returned.
         ''' </summary>
-        Public Shared Function Discover_Baud_Rate(ByRef _aldavo As ALDAVO.ALDAVOComponent) As Boolean
+        Public Shared Function Discover_Baud_Rate(ByRef _aldavo As NCD.NCDComponent) As Boolean
             Dim result As Boolean
             Dim found As Boolean = False
             Dim data As Integer = 0
@@ -43,7 +43,7 @@ Partial Public Class CaltaDex
 
             Return result
         End Function
-        Public Shared Function Test_Compatibility(ByRef _aldavo As ALDAVO.ALDAVOComponent) As Boolean
+        Public Shared Function Test_Compatibility(ByRef _aldavo As NCD.NCDComponent) As Boolean
             Dim result As Boolean = False
             Dim data As Integer = 0
             Dim code As Integer
@@ -76,14 +76,14 @@ Partial Public Class CaltaDex
         ''' <summary>
         ''' Sends the FE 21 probe and returns the raw reply byte without interpreting it.
         ''' </summary>
-        Public Shared Function Test_2WAY_RAW(ByRef _aldavo As ALDAVO.ALDAVOComponent) As Integer
+        Public Shared Function Test_2WAY_RAW(ByRef _aldavo As NCD.NCDComponent) As Integer
             _aldavo.Purge()
             'Message 1
             CaltaDex.WriteBytes(_aldavo, 1, &HFE, &H21)
             Dim data As Integer = _aldavo.ReadByte()
             Return data
         End Function
-        Public Shared Function Test_For_Configuration_Mode(ByRef _aldavo As ALDAVO.ALDAVOComponent) As Boolean
+        Public Shared Function Test_For_Configuration_Mode(ByRef _aldavo As NCD.NCDComponent) As Boolean
             Dim result As Boolean = False
             Dim status As Integer
             Dim i As Integer = 0

@@ -164,7 +164,7 @@ Partial Public Class CaltaDex
         ''' There are at most 4 attempts: the counter reaches 4 on the fourth failure and the loop
         ''' exits.
         ''' </summary>
-        Public Function To_Chip(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByRef _block As Byte) As Boolean
+        Public Function To_Chip(ByRef _aldavo As NCD.NCDComponent, ByRef _block As Byte) As Boolean
             Dim result As Boolean
             Dim retryCounter As Integer = 0
             Dim ackresult As Integer
@@ -243,7 +243,7 @@ Partial Public Class CaltaDex
         ''' 0x2C, 0x01. CType throws OverflowException for ids outside 0 to 65535. blockData needs
         ''' at least 16 bytes.
         ''' </summary>
-        Public Shared Function To_EEPROM_Chip(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
+        Public Shared Function To_EEPROM_Chip(ByRef _aldavo As NCD.NCDComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
             Dim result As Boolean
             Dim retryCounter As Integer = 0
             Dim ackresult As Integer
@@ -283,7 +283,7 @@ Partial Public Class CaltaDex
         ''' Sends 00 03 with the block id low byte first, then reads 16 bytes and a checksum byte,
         ''' with at most 10 attempts. Returns Nothing when every attempt fails its checksum.
         ''' </summary>
-        Public Shared Function From_EEPROM_Chip(ByRef _aldavo As ALDAVO.ALDAVOComponent, _
+        Public Shared Function From_EEPROM_Chip(ByRef _aldavo As NCD.NCDComponent, _
                                        ByVal _blockNo As UInt16) As Byte()
             Dim result As Byte()
             Dim ackresult As Byte
@@ -343,7 +343,7 @@ Partial Public Class CaltaDex
         ''' Writes only block 15, the 16 bytes from 240 to 255. The header hard-codes 0x0F, and
         ''' every byte is paced by 10 ms whatever the port type.
         ''' </summary>
-        Public Function To_Chip_PROTECTED(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByRef _block As Byte) As Boolean
+        Public Function To_Chip_PROTECTED(ByRef _aldavo As NCD.NCDComponent, ByRef _block As Byte) As Boolean
             Dim result As Boolean
             Dim retryCounter As Integer = 0
             Dim ackresult As Integer
@@ -389,7 +389,7 @@ Partial Public Class CaltaDex
         ''' Reads the block straight into the image, so a mismatched attempt leaves unverified bytes
         ''' there until a later attempt overwrites them. There are at most 10 attempts.
         ''' </summary>
-        Public Function From_Chip(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByRef _block As Byte) As Boolean
+        Public Function From_Chip(ByRef _aldavo As NCD.NCDComponent, ByRef _block As Byte) As Boolean
             Dim result As Boolean = False
             Dim retrycounter As Integer = 0
             Dim retry As Integer
@@ -441,7 +441,7 @@ Partial Public Class CaltaDex
         ''' A single attempt with no retry. Returns Nothing when the port is closed, on a checksum
         ''' mismatch or on any exception, so callers must check for Nothing.
         ''' </summary>
-        Public Shared Function ReadBlock(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByRef _block As Byte) As Byte()
+        Public Shared Function ReadBlock(ByRef _aldavo As NCD.NCDComponent, ByRef _block As Byte) As Byte()
             Dim result(15) As Byte
             If _aldavo.IsOpen = False Then
                 Debug.Print("Port is not opened")
@@ -476,7 +476,7 @@ Partial Public Class CaltaDex
         ''' A single attempt with no retry. CType throws OverflowException for block ids outside 0
         ''' to 255.
         ''' </summary>
-        Public Shared Function WriteBlock(ByRef _aldavo As ALDAVO.ALDAVOComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
+        Public Shared Function WriteBlock(ByRef _aldavo As NCD.NCDComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
             Dim result As Boolean = False
             If _aldavo.IsOpen = False Then
                 Debug.Print("Port is not opened")

@@ -1,0 +1,81 @@
+Imports ControllerStandIn
+
+''' <summary>Jobs J2, J3 and J5: the main window, its connection dialog and the relay buttons.</summary>
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class BaseProgramTests
+    Private controller As Controller
+
+    <SetUp>
+    Public Sub StartController()
+        controller = New Controller(0, True)
+        controller.Start(False)
+    End Sub
+
+    <TearDown>
+    Public Sub StopController()
+        controller.Stop()
+    End Sub
+
+    ''' <summary>Shows the main window; its Load opens the dialog, which answer fills before OK.</summary>
+    Private Shared Function ShowMainWindow(ByVal answer As Action(Of Base.frmSelectConnection)) As Base.frmMain
+        Dim main As New Base.frmMain()
+        AnswerWindow(Of Base.frmSelectConnection)(AddressOf main.Show,
+                                                  Sub(dialog)
+                                                      answer(dialog)
+                                                      dialog.btnOK.PerformClick()
+                                                  End Sub)
+        Return main
+    End Function
+
+    Private Function SavedSettings() As NCD.NCDComponent
+        Dim saved As New NCD.NCDComponent()
+        saved.LoadLastSetting()
+        Return saved
+    End Function
+
+    <Test>
+    Public Sub NetworkConnectionIsOpenedAndSaved()
+        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
+                                                        dialog.UsingSerialPort = False
+                                                        dialog.IPAddress = "127.0.0.1"
+                                                        dialog.PortNumber = controller.Port
+                                                    End Sub)
+            Assert.IsTrue(main.NcdComponent1.IsOpen)
+            Assert.IsFalse(SavedSettings().UsingComPort)
+            Assert.AreEqual("127.0.0.1", SavedSettings().IPAddress)
+            Assert.AreEqual(controller.Port, SavedSettings().Port)
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub RelayOneIsSwitchedOnAndOff()
+        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
+                                                        dialog.UsingSerialPort = False
+                                                        dialog.IPAddress = "127.0.0.1"
+                                                        dialog.PortNumber = controller.Port
+                                                    End Sub)
+            main.TurnOnRelayOne.PerformClick()
+            Assert.AreEqual("Successful", main.RelayStatusText.Text)
+            Assert.IsTrue(controller.Relays(1))
+            main.TurnOffRelayOne.PerformClick()
+            Assert.AreEqual("Successful", main.RelayStatusText.Text)
+            Assert.IsFalse(controller.Relays(1))
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub ComPortThatCannotBeOpenedLeavesTheComponentClosed()
+        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
+                                                        dialog.UsingSerialPort = True
+                                                        dialog.PortName = "/dev/no-such-port"
+                                                        dialog.Baudrate = 9600
+                                                    End Sub)
+            Assert.IsFalse(main.NcdComponent1.IsOpen)
+            main.TurnOnRelayOne.PerformClick()
+            Assert.AreEqual("Error", main.RelayStatusText.Text)
+            Assert.IsTrue(SavedSettings().UsingComPort)
+            Assert.AreEqual("/dev/no-such-port", SavedSettings().PortName)
+            Assert.AreEqual(9600, SavedSettings().BaudRate)
+        End Using
+    End Sub
+End Class
