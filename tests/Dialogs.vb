@@ -3,7 +3,7 @@
 ''' finds the window and hands it to the test's answer.
 ''' </summary>
 Friend Module Dialogs
-    ''' <summary>Runs action while answer is given the first open window of type T.</summary>
+    ''' <summary>Runs action while answer is given the first open window of type T; with no action, answers later.</summary>
     Friend Sub AnswerWindow(Of T As Form)(ByVal action As Action, ByVal answer As Action(Of T))
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
@@ -13,6 +13,7 @@ Friend Module Dialogs
                                    answer(window)
                                End Sub
         timer.Start()
+        If action Is Nothing Then Return
         Try
             action()
         Finally

@@ -279,7 +279,7 @@ Public Class CaltaDex
     ''' </summary>
     Public Class EEPROMIO
 
-        Const Filter As String = "NCD EEPROM FILES(*.ncd)|*.ncd|All Files(*.*)|(*.*)"
+        Const Filter As String = "NCD EEPROM FILES(*.ncd)|*.ncd|All Files(*.*)|*.*"
         Const DefaultFilename As String = "EEPROM.ncd"
 
         Public EEPROM(255) As Byte
@@ -1378,6 +1378,7 @@ Public Class CaltaDex
             End If
             LastRecString += GetShowString(crc)
         Else
+            l.Add(placeHolder)
             Dim i As Integer
             For i = 0 To 255
                 Dim a As Integer = ncdObj.ReadByte()
@@ -1388,6 +1389,7 @@ Public Class CaltaDex
                 l.Add(a)
                 LastRecString += GetShowString(a)
             Next
+            length_ = l.Count - 1
         End If
 
         Dim d(length_) As Byte
