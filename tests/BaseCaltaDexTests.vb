@@ -140,13 +140,14 @@ Public Class BaseEepromTests
         AnswerWindow(Of Form)(Sub() Assert.IsTrue(io.LoadDialog()),
                               Sub(dialog)
                                   Dim combos As ComboBox() = dialog.Controls.OfType(Of ComboBox)().ToArray()
+                                  Dim files As ListView = dialog.Controls.OfType(Of ListView)().Single()
                                   combos.First(Function(c) c.Text.StartsWith("NCD")).SelectedIndex = 1
-                                  AnswerWindow(Of Form)(Nothing,
-                                                        Sub(same)
-                                                            listed = dialog.Controls.OfType(Of ListView)().Single().Items.Cast(Of ListViewItem)().Select(Function(item) item.Text).ToArray()
-                                                            combos.First(Function(c) c.Text.StartsWith("EEPROM")).Text = "image.bin"
-                                                            ButtonOf(dialog, "Open").PerformClick()
-                                                        End Sub)
+                                  WhenReady(Function() True,
+                                            Sub()
+                                                listed = files.Items.Cast(Of ListViewItem)().Select(Function(item) item.Text).ToArray()
+                                                combos.First(Function(c) c.Text.StartsWith("EEPROM")).Text = "image.bin"
+                                                ButtonOf(dialog, "Open").PerformClick()
+                                            End Sub)
                               End Sub)
         CollectionAssert.Contains(listed, "image.bin")
         Assert.AreEqual(Block(1), io.EEPROM)

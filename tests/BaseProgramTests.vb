@@ -16,14 +16,10 @@ Public Class BaseProgramTests
         controller.Stop()
     End Sub
 
-    ''' <summary>Shows the main window; its Load opens the dialog, which answer fills before OK.</summary>
+    ''' <summary>Shows the main window; its Load opens the dialog, which answer fills and closes.</summary>
     Private Shared Function ShowMainWindow(ByVal answer As Action(Of Base.frmSelectConnection)) As Base.frmMain
         Dim main As New Base.frmMain()
-        AnswerWindow(Of Base.frmSelectConnection)(AddressOf main.Show,
-                                                  Sub(dialog)
-                                                      answer(dialog)
-                                                      dialog.btnOK.PerformClick()
-                                                  End Sub)
+        AnswerWindow(AddressOf main.Show, answer)
         Return main
     End Function
 
@@ -39,6 +35,7 @@ Public Class BaseProgramTests
                                                         dialog.UsingSerialPort = False
                                                         dialog.IPAddress = "127.0.0.1"
                                                         dialog.PortNumber = controller.Port
+                                                        dialog.btnOK.PerformClick()
                                                     End Sub)
             Assert.IsTrue(main.NcdComponent1.IsOpen)
             Assert.IsFalse(SavedSettings().UsingComPort)
@@ -53,6 +50,7 @@ Public Class BaseProgramTests
                                                         dialog.UsingSerialPort = False
                                                         dialog.IPAddress = "127.0.0.1"
                                                         dialog.PortNumber = controller.Port
+                                                        dialog.btnOK.PerformClick()
                                                     End Sub)
             main.TurnOnRelayOne.PerformClick()
             Assert.AreEqual("Successful", main.RelayStatusText.Text)
@@ -64,11 +62,37 @@ Public Class BaseProgramTests
     End Sub
 
     <Test>
+    Public Sub DiscoveredControllerIsConnected()
+        Dim announcing As New Controller(0, True)
+        announcing.Start(True)
+        Dim row As String = "127.0.0.1:" & announcing.Port
+        Try
+            Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
+                                                            Dim rows As ListView = CType(dialog.Controls.Find("listViewDevices", True).Single(), ListView)
+                                                            WhenReady(Function() rows.Items.Cast(Of ListViewItem)().Any(Function(item) item.Text = row),
+                                                                      Sub()
+                                                                          rows.Items.Cast(Of ListViewItem)().First(Function(item) item.Text = row).Selected = True
+                                                                          DiscoveryTests.Click(rows)
+                                                                          dialog.btnOK.PerformClick()
+                                                                      End Sub)
+                                                        End Sub)
+                Assert.AreEqual(announcing.Port, main.NcdComponent1.Port)
+                main.TurnOnRelayOne.PerformClick()
+                Assert.AreEqual("Successful", main.RelayStatusText.Text)
+                Assert.IsTrue(announcing.Relays(1))
+            End Using
+        Finally
+            announcing.Stop()
+        End Try
+    End Sub
+
+    <Test>
     Public Sub ComPortThatCannotBeOpenedLeavesTheComponentClosed()
         Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
                                                         dialog.UsingSerialPort = True
                                                         dialog.PortName = "/dev/no-such-port"
                                                         dialog.Baudrate = 9600
+                                                        dialog.btnOK.PerformClick()
                                                     End Sub)
             Assert.IsFalse(main.NcdComponent1.IsOpen)
             main.TurnOnRelayOne.PerformClick()

@@ -19,7 +19,6 @@ Public Class UDPNetwork
 
     Public Function Start() As Boolean
         ListenSocket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        ListenSocket.Bind(New IPEndPoint(IPAddress.Any, 13000))
         mThread = New Thread(AddressOf ListenThread)
         mThread.IsBackground = True
         mThread.Start()
@@ -27,7 +26,7 @@ Public Class UDPNetwork
     End Function
 
     ''' <summary>
-    ''' Closing the socket ends the blocked receive, and with it the thread.
+    ''' Closing the socket ends the bind or the blocked receive, and with it the thread.
     ''' </summary>
     Public Function [Stop]() As Boolean
         If ListenSocket IsNot Nothing Then ListenSocket.Close()
@@ -38,6 +37,8 @@ Public Class UDPNetwork
     Private Sub ListenThread()
         Dim rcvData As Byte() = New [Byte](1023) {}
         Try
+            ' A port already bound ends only the listening; the dialog goes on without it.
+            ListenSocket.Bind(New IPEndPoint(IPAddress.Any, 13000))
             While True
                 Dim endPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
                 Dim recv As Integer = ListenSocket.ReceiveFrom(rcvData, endPoint)

@@ -33,7 +33,8 @@ Public Class WiflyDiscovery
         Catch ex As Exception
         Finally
             mThread = Nothing
-            ListenSocket.Close()
+            mWiflyThread = Nothing
+            If ListenSocket IsNot Nothing Then ListenSocket.Close()
         End Try
 
         Return True
@@ -92,8 +93,10 @@ Public Class WiflyDiscovery
                 End If
             End While
         Catch e As SocketException
-            ' A socket error, such as the port already being bound, ends the whole application.
+            ' A socket error, such as the port already being bound, ends the whole application;
+            ' the socket that Stop closes ends only this thread.
             ListenSocket.Close()
+            If mWiflyThread Is Nothing Then Return
             MessageBox.Show(e.Message)
             Application.Exit()
         End Try

@@ -199,8 +199,8 @@ Public Class frmSelectConnection
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
         If rdProXRServer.Checked And listViewDevices.SelectedIndices.Count = 0 Then
             MsgBox("Please select ProXR Server device from list")
-            ' btnOK returns OK by default; setting None keeps the dialog open.
-            DialogResult = DialogResult.None
+            ' Returning before DialogResult is set keeps the dialog open.
+            Return
         End If
 
         If rdProXRServer.Checked And listViewDevices.SelectedIndices.Count = 1 Then
@@ -215,7 +215,7 @@ Public Class frmSelectConnection
                 If listViewDevices.SelectedItems(0).SubItems(2).Text.Trim() = "WiNet" Then
                     'use web page interface
                     OpenWebPage()
-                    DialogResult = DialogResult.None
+                    Return
                 Else
 
                     IPAddress = listViewDevices.SelectedItems(0).Text
@@ -228,6 +228,8 @@ Public Class frmSelectConnection
             UsingSerialPort = False
         End If
 
+        ' Set here, not on the button: Mono closes a modal form as soon as DialogResult is set.
+        DialogResult = DialogResult.OK
     End Sub
 
     Private Sub cmbPortName_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs) Handles cmbPortName.DrawItem
