@@ -98,10 +98,6 @@ End Class
 Public Class BaseEepromTests
     Inherits ControllerFixture
 
-    Private Shared Function Block(ByVal first As Integer) As Byte()
-        Return Enumerable.Range(first, 16).Select(Function(v) CByte(v)).ToArray()
-    End Function
-
     Private Shared Function Image() As CaltaDex.EEPROMIO
         Dim io As New CaltaDex.EEPROMIO()
         io.EEPROM = Enumerable.Range(0, 256).Select(Function(v) CByte(255 - v)).ToArray()
@@ -194,14 +190,6 @@ Public Class BaseEepromTests
         Assert.AreEqual(Block(2), CaltaDex.EEPROMIO.From_EEPROM_ChipFast(ncd, 301))
         Assert.AreEqual(Block(2), controller.ExtendedBlocks.Skip(301 * 16).Take(16).ToArray())
     End Sub
-
-    ''' <summary>A block whose checksum byte is off by one, then the same block with its own.</summary>
-    Private Shared Function BadThenGood() As Byte()
-        Dim good As Byte() = Block(5).Concat({CByte(Block(5).Sum(Function(b) CInt(b)) Mod 256)}).ToArray()
-        Dim bad As Byte() = good.ToArray()
-        bad(16) += 1
-        Return bad.Concat(good).ToArray()
-    End Function
 
     <Test>
     Public Sub BlockWithAWrongChecksumIsReadAgain()

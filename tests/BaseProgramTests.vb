@@ -23,6 +23,15 @@ Public Class BaseProgramTests
         Return main
     End Function
 
+    Private Function ShowMainWindowOnNetwork() As Base.frmMain
+        Return ShowMainWindow(Sub(dialog)
+                                  dialog.UsingSerialPort = False
+                                  dialog.IPAddress = "127.0.0.1"
+                                  dialog.PortNumber = controller.Port
+                                  dialog.btnOK.PerformClick()
+                              End Sub)
+    End Function
+
     Private Function SavedSettings() As NCD.NCDComponent
         Dim saved As New NCD.NCDComponent()
         saved.LoadLastSetting()
@@ -31,12 +40,7 @@ Public Class BaseProgramTests
 
     <Test>
     Public Sub NetworkConnectionIsOpenedAndSaved()
-        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
-                                                        dialog.UsingSerialPort = False
-                                                        dialog.IPAddress = "127.0.0.1"
-                                                        dialog.PortNumber = controller.Port
-                                                        dialog.btnOK.PerformClick()
-                                                    End Sub)
+        Using main As Base.frmMain = ShowMainWindowOnNetwork()
             Assert.IsTrue(main.NcdComponent1.IsOpen)
             Assert.IsFalse(SavedSettings().UsingComPort)
             Assert.AreEqual("127.0.0.1", SavedSettings().IPAddress)
@@ -46,12 +50,7 @@ Public Class BaseProgramTests
 
     <Test>
     Public Sub RelayOneIsSwitchedOnAndOff()
-        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
-                                                        dialog.UsingSerialPort = False
-                                                        dialog.IPAddress = "127.0.0.1"
-                                                        dialog.PortNumber = controller.Port
-                                                        dialog.btnOK.PerformClick()
-                                                    End Sub)
+        Using main As Base.frmMain = ShowMainWindowOnNetwork()
             main.TurnOnRelayOne.PerformClick()
             Assert.AreEqual("Successful", main.RelayStatusText.Text)
             Assert.IsTrue(controller.Relays(1))

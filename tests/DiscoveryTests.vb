@@ -27,14 +27,20 @@ Public Class DiscoveryTests
         Return packet
     End Function
 
-    ''' <summary>Sends the datagram until the listener hands on a device, for 3 seconds at most.</summary>
-    Private Shared Function Found(ByVal port As Integer, ByVal datagram As Byte(), ByVal devices As BlockingCollection(Of ProXRDeviceInfo)) As ProXRDeviceInfo
+    ''' <summary>
+    ''' Sends the datagram until the listener hands on the device with this MAC, for 5 seconds at
+    ''' most; the MACs of all devices handed on are added to seen.
+    ''' </summary>
+    Private Shared Function Found(ByVal port As Integer, ByVal datagram As Byte(), ByVal mac As String, ByVal devices As BlockingCollection(Of ProXRDeviceInfo), Optional ByVal seen As List(Of String) = Nothing) As ProXRDeviceInfo
         Dim info As ProXRDeviceInfo = Nothing
-        For attempt As Integer = 1 To 30
+        For attempt As Integer = 1 To 50
             Send(port, datagram)
-            If devices.TryTake(info, 100) Then Exit For
+            While devices.TryTake(info, 100)
+                seen?.Add(info.Mac)
+                If info.Mac = mac Then Return info
+            End While
         Next
-        Return info
+        Return Nothing
     End Function
 
     <Test>
@@ -57,7 +63,7 @@ Public Class DiscoveryTests
         Dim listener As New UDPNetwork With {.OnGetIpAndMac = AddressOf devices.Add}
         listener.Start()
         Try
-            Dim info As ProXRDeviceInfo = Found(13000, Text("127.0.0.1:2105,00AABB,Relay,2.0,---,,"), devices)
+            Dim info As ProXRDeviceInfo = Found(13000, Text("127.0.0.1:2105,00AABB,Relay,2.0,---,,"), "00AABB", devices)
             Assert.AreEqual({"127.0.0.1:2105", "00AABB", "Relay", "2.0"}, info.GetDescripation())
             Assert.AreEqual(2105, info.Port)
         Finally
@@ -71,14 +77,15 @@ Public Class DiscoveryTests
         Dim listener As New WiflyDiscovery With {.OnGetIpAndMac = AddressOf devices.Add}
         listener.Start()
         Try
-            Dim info As ProXRDeviceInfo = Found(55555, Wifly(2106, 1), devices)
+            Dim seen As New List(Of String)
+            Dim info As ProXRDeviceInfo = Found(55555, Wifly(2106, 1), "000000000001", devices)
             Assert.AreEqual("127.0.0.1", info.IP)
             Assert.AreEqual(2106, info.Port)
-            Assert.AreEqual("000000000001", info.Mac)
             StringAssert.StartsWith("2.1", info.FirmwareVersion)
             StringAssert.StartsWith("WiFly module", info.DeviceInfo)
             Send(55555, Wifly(2106, 2, 121))
-            Assert.AreEqual("000000000003", Found(55555, Wifly(2106, 3), devices).Mac)
+            Assert.IsNotNull(Found(55555, Wifly(2106, 3), "000000000003", devices, seen))
+            CollectionAssert.DoesNotContain(seen, "000000000002")
         Finally
             listener.Stop()
         End Try

@@ -26,7 +26,7 @@ Public Class UDPNetwork
     End Function
 
     ''' <summary>
-    ''' Closing the socket ends the bind or the blocked receive, and with it the thread.
+    ''' Closing the socket ends the bind or the reading, and with it the thread.
     ''' </summary>
     Public Function [Stop]() As Boolean
         If ListenSocket IsNot Nothing Then ListenSocket.Close()
@@ -34,23 +34,16 @@ Public Class UDPNetwork
         Return True
     End Function
 
+    ''' <summary>
+    ''' WiflyDiscovery's StartCommunication reads the datagrams and hands them on. A port already
+    ''' bound ends only the listening; the dialog goes on without it.
+    ''' </summary>
     Private Sub ListenThread()
-        Dim rcvData As Byte() = New [Byte](1023) {}
         Try
-            ' A port already bound ends only the listening; the dialog goes on without it.
             ListenSocket.Bind(New IPEndPoint(IPAddress.Any, 13000))
-            While True
-                Dim endPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
-                Dim recv As Integer = ListenSocket.ReceiveFrom(rcvData, endPoint)
-                Dim bTmp As Byte() = New [Byte](recv - 1) {}
-                Array.Copy(rcvData, bTmp, recv)
-
-                If OnGetIpAndMac IsNot Nothing Then
-                    Dim info As New ProXRDeviceInfo()
-                    info.Parse(bTmp)
-                    OnGetIpAndMac(info)
-                End If
-            End While
+            Dim reader As New WiflyDiscovery()
+            reader.OnGetIpAndMac = OnGetIpAndMac
+            reader.StartCommunication(ListenSocket)
         Catch ex As Exception
             Debug.WriteLine("UDPNetwork stopped: " & ex.Message)
         End Try

@@ -102,7 +102,7 @@ Public Class WiflyDiscovery
         End Try
     End Sub
 
-    Private Sub StartCommunication(ByRef AcceptSocket As Socket)
+    Friend Sub StartCommunication(ByRef AcceptSocket As Socket)
         Try
 
             Dim rcvData As Byte() = New [Byte](1023) {}

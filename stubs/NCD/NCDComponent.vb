@@ -27,10 +27,12 @@ Public Class NCDComponent
         container.Add(Me)
     End Sub
 
+    ''' <summary>
+    ''' UsingComPort chooses what OpenPort opens; reads and writes go to the connection that is open.
+    ''' </summary>
     Public ReadOnly Property IsOpen As Boolean
         Get
-            If UsingComPort Then Return serial IsNot Nothing AndAlso serial.IsOpen
-            Return client IsNot Nothing AndAlso client.Connected
+            Return (serial IsNot Nothing AndAlso serial.IsOpen) OrElse (client IsNot Nothing AndAlso client.Connected)
         End Get
     End Property
 
@@ -91,7 +93,7 @@ Public Class NCDComponent
     ''' <summary>Sends at once; nothing is sent while the port is closed.</summary>
     Public Sub WriteBytes(ByVal data As Byte())
         If Not IsOpen Then Return
-        If UsingComPort Then
+        If serial IsNot Nothing Then
             serial.Write(data, 0, data.Length)
         ElseIf writePace = 0 Then
             client.GetStream().Write(data, 0, data.Length)
@@ -106,7 +108,7 @@ Public Class NCDComponent
     ''' <summary>The next byte received, or -1 when none comes within ReadTimeOut.</summary>
     Public Function ReadByte() As Integer
         Try
-            If UsingComPort Then
+            If serial IsNot Nothing Then
                 serial.ReadTimeout = ReadTimeOut
                 Return serial.ReadByte()
             End If
@@ -120,7 +122,7 @@ Public Class NCDComponent
     ''' <summary>Drops what was received and not read yet.</summary>
     Public Sub Purge()
         If Not IsOpen Then Return
-        If UsingComPort Then
+        If serial IsNot Nothing Then
             serial.DiscardInBuffer()
         Else
             Dim buffer(1023) As Byte
@@ -133,7 +135,7 @@ Public Class NCDComponent
     ''' <summary>Waits until what was written is sent.</summary>
     Public Sub Flush()
         If Not IsOpen Then Return
-        If UsingComPort Then
+        If serial IsNot Nothing Then
             While serial.BytesToWrite > 0
                 System.Threading.Thread.Sleep(1)
             End While
