@@ -215,6 +215,7 @@ Public Class frmSelectConnection
                 If listViewDevices.SelectedItems(0).SubItems(2).Text.Trim() = "WiNet" Then
                     'use web page interface
                     OpenWebPage()
+                    UsingSerialPort = False
                     Return
                 Else
 

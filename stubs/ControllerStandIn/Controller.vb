@@ -21,8 +21,8 @@ Public Class Controller
     Public ProgramMode As Boolean
     ''' <summary>The FE F6 answer: controller code, id, firmware major and minor.</summary>
     Public Identity As Byte() = {&H40, 1, 4, 2}
-    Public Mac As String = "020000000001"
-    Public WiflyMac As Byte() = {2, 0, 0, 0, 0, 2}
+    Private ReadOnly Mac As String = "020000000001"
+    Private ReadOnly WiflyMac As Byte() = {2, 0, 0, 0, 0, 2}
     Public Port As Integer
 
     Private listener As TcpListener

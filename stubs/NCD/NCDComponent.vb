@@ -57,7 +57,7 @@ Public Class NCDComponent
         End Try
     End Sub
 
-    Public Sub ClosePort()
+    Private Sub ClosePort()
         If serial IsNot Nothing Then serial.Close()
         If client IsNot Nothing Then client.Close()
         serial = Nothing
