@@ -39,12 +39,20 @@ Public Class BaseProgramTests
     End Function
 
     <Test>
-    Public Sub NetworkConnectionIsOpenedAndSaved()
+    Public Sub NetworkConnectionIsOpenedSavedAndPrefilledNextTime()
         Using main As Base.frmMain = ShowMainWindowOnNetwork()
             Assert.IsTrue(main.NcdComponent1.IsOpen)
             Assert.IsFalse(SavedSettings().UsingComPort)
             Assert.AreEqual("127.0.0.1", SavedSettings().IPAddress)
             Assert.AreEqual(controller.Port, SavedSettings().Port)
+        End Using
+        Dim prefilled As String = Nothing
+        Using main As Base.frmMain = ShowMainWindow(Sub(dialog)
+                                                        prefilled = dialog.UsingSerialPort & " " & dialog.IPAddress & ":" & dialog.PortNumber
+                                                        dialog.btnOK.PerformClick()
+                                                    End Sub)
+            Assert.AreEqual("False 127.0.0.1:" & controller.Port, prefilled)
+            Assert.IsTrue(main.NcdComponent1.IsOpen)
         End Using
     End Sub
 
