@@ -8,6 +8,18 @@ Imports System.Net.Sockets
 Public Class NCDComponent
     Inherits Component
 
+    Private rate As Integer = 115200
+    ''' <summary>Setting it changes the rate of an open serial port too.</summary>
+    Public Property BaudRate As Integer
+        Get
+            Return rate
+        End Get
+        Set(ByVal value As Integer)
+            rate = value
+            If serial IsNot Nothing Then serial.BaudRate = value
+        End Set
+    End Property
+
     Public Property IPAddress As String = "127.0.0.1"
     Public Property IsTwoWay As Boolean = True
     Public Property Port As Integer = 2101
@@ -68,18 +80,6 @@ Public Class NCDComponent
         If disposing Then ClosePort()
         MyBase.Dispose(disposing)
     End Sub
-
-    Private rate As Integer = 115200
-    ''' <summary>Setting it changes the rate of an open serial port too.</summary>
-    Public Property BaudRate As Integer
-        Get
-            Return rate
-        End Get
-        Set(ByVal value As Integer)
-            rate = value
-            If serial IsNot Nothing Then serial.BaudRate = value
-        End Set
-    End Property
 
     ''' <summary>Over TCP, the pause in milliseconds between the bytes of one write (0: none).</summary>
     Public Sub SetTcpWritePace(ByVal pace As Integer)
