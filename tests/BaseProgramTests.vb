@@ -1,20 +1,8 @@
 Imports ControllerStandIn
 
-''' <summary>Jobs J2, J3 and J5: the main window, its connection dialog and the relay buttons.</summary>
-<TestFixture, Apartment(Threading.ApartmentState.STA)>
+''' <summary>Jobs J2, J3, J4 and J5: the main window, its connection dialog and the relay buttons.</summary>
 Public Class BaseProgramTests
-    Private controller As Controller
-
-    <SetUp>
-    Public Sub StartController()
-        controller = New Controller(0, True)
-        controller.Start(False)
-    End Sub
-
-    <TearDown>
-    Public Sub StopController()
-        controller.Stop()
-    End Sub
+    Inherits ControllerFixture
 
     ''' <summary>Shows the main window; its Load opens the dialog, which answer fills and closes.</summary>
     Private Shared Function ShowMainWindow(ByVal answer As Action(Of Base.frmSelectConnection)) As Base.frmMain
