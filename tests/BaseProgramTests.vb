@@ -57,6 +57,18 @@ Public Class BaseProgramTests
     End Sub
 
     <Test>
+    Public Sub RelayButtonsShowErrorOnceTheControllerHasGone()
+        Using main As Base.frmMain = ShowMainWindowOnNetwork()
+            controller.Stop()
+            main.TurnOnRelayOne.PerformClick()
+            Assert.AreEqual("Error", main.RelayStatusText.Text)
+            main.RelayStatusText.Text = ""
+            main.TurnOnRelayOne.PerformClick()
+            Assert.AreEqual("Error", main.RelayStatusText.Text)
+        End Using
+    End Sub
+
+    <Test>
     Public Sub DiscoveredControllerIsConnected()
         Dim announcing As New Controller(0, True)
         announcing.Start(True)

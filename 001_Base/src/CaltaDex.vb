@@ -394,7 +394,7 @@ Public Class CaltaDex
             Dim i As Integer = 0
             For i = 0 To EEPROM.Length - 1
                 Debug.Write(Math.DecToHexString(EEPROM(i)) & " ")
-                If i Mod 16 = 0 Then Debug.WriteLine("")
+                If i Mod 16 = 15 Then Debug.WriteLine("")
             Next
             Debug.Print("end dump")
         End Sub
@@ -1876,7 +1876,7 @@ Public Class CaltaDex
         End Function
 
         Public Shared Function SetBit16(ByRef v As UInt16, ByVal pos As Byte, ByVal bitValue As Byte) As UInt16
-            If pos > 15 Then Throw New ArgumentOutOfRangeException("Position", pos, "Position should range from 0 to 7")
+            If pos > 15 Then Throw New ArgumentOutOfRangeException("Position", pos, "Position should range from 0 to 15")
             If bitValue > 1 Then Throw New ArgumentOutOfRangeException("Bit Value", bitValue, "Bit Value should range from 0 to 1")
             Dim Result As UInt16 = v
             Dim Mask As UInt16 = 1 << pos

@@ -130,7 +130,7 @@ Partial Public Class CaltaDex
             Dim x As Integer = 0
             For x = 0 To EEPROM.Length - 1
                 Debug.Write(Math.DecToHexString(EEPROM(x)) + " ")
-                If x Mod 16 = 0 Then
+                If x Mod 16 = 15 Then
                     Debug.WriteLine("")
                 End If
 

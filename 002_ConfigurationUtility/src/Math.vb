@@ -84,7 +84,7 @@ Partial Public Class CaltaDex
         End Function
         Public Shared Function SetBit16(ByRef v As UInt16, ByVal pos As Byte, ByVal bitValue As Byte) As UInt16
             If pos > 15 Then
-                Throw New System.ArgumentOutOfRangeException("Position", pos, "Position should range from 0 to 7")
+                Throw New System.ArgumentOutOfRangeException("Position", pos, "Position should range from 0 to 15")
             End If
             If bitValue > 1 Then
                 Throw New System.ArgumentOutOfRangeException("Bit Value", bitValue, "Bit Value should range from 0 to 1")

@@ -27,6 +27,7 @@ Public Class Controller
 
     Private listener As TcpListener
     Private running As Boolean
+    Private ReadOnly clients As New List(Of TcpClient)
 
     ''' <summary>Port 0 takes a free port, which Port then gives.</summary>
     Public Sub New(ByVal port As Integer, ByVal programMode As Boolean)
@@ -43,9 +44,13 @@ Public Class Controller
         If announce Then StartThread(AddressOf AnnounceEverySecond)
     End Sub
 
+    ''' <summary>Stops listening and drops the open connections, as a controller that goes away.</summary>
     Public Sub [Stop]()
         running = False
         listener.Stop()
+        SyncLock clients
+            clients.ForEach(Sub(client) client.Close())
+        End SyncLock
     End Sub
 
     Private Shared Sub StartThread(ByVal work As ThreadStart)
@@ -58,6 +63,9 @@ Public Class Controller
         Try
             While running
                 Dim client As TcpClient = listener.AcceptTcpClient()
+                SyncLock clients
+                    clients.Add(client)
+                End SyncLock
                 StartThread(Sub() Serve(client))
             End While
         Catch ex As SocketException

@@ -90,19 +90,26 @@ Public Class NCDComponent
         WriteBytes(New Byte() {b})
     End Sub
 
-    ''' <summary>Sends at once; nothing is sent while the port is closed.</summary>
+    ''' <summary>
+    ''' Sends at once; nothing is sent while the port is closed. A write that fails closes the port.
+    ''' </summary>
     Public Sub WriteBytes(ByVal data As Byte())
         If Not IsOpen Then Return
-        If serial IsNot Nothing Then
-            serial.Write(data, 0, data.Length)
-        ElseIf writePace = 0 Then
-            client.GetStream().Write(data, 0, data.Length)
-        Else
-            For Each b As Byte In data
-                client.GetStream().WriteByte(b)
-                System.Threading.Thread.Sleep(writePace)
-            Next
-        End If
+        Try
+            If serial IsNot Nothing Then
+                serial.Write(data, 0, data.Length)
+            ElseIf writePace = 0 Then
+                client.GetStream().Write(data, 0, data.Length)
+            Else
+                For Each b As Byte In data
+                    client.GetStream().WriteByte(b)
+                    System.Threading.Thread.Sleep(writePace)
+                Next
+            End If
+        Catch ex As Exception
+            Debug.Print("WriteBytes: " & ex.Message)
+            ClosePort()
+        End Try
     End Sub
 
     ''' <summary>The next byte received, or -1 when none comes within ReadTimeOut.</summary>
