@@ -119,6 +119,7 @@ Public Class ConfigurationUtilityTests
         Assert.AreEqual(Block(5), io.EEPROM.Take(16).ToArray())
         Assert.AreEqual(Block(5), CaltaDex.EEPROMIO.From_EEPROM_Chip(ScriptedPeer(BadThenGood()), 0))
         Assert.IsNull(CaltaDex.EEPROMIO.ReadBlock(ScriptedPeer(BadThenGood()), 0))
+        Assert.IsNull(CaltaDex.EEPROMIO.From_EEPROM_Chip(ScriptedPeer(1, 2, 3), 0))
     End Sub
 
     <Test>

@@ -75,7 +75,9 @@ Public Class DiscoveryTests
     Public Sub WiflyPacketIsHandedOnAndOtherLengthsDropped()
         Dim devices As New BlockingCollection(Of ProXRDeviceInfo)
         Dim listener As New WiflyDiscovery With {.OnGetIpAndMac = AddressOf devices.Add}
+        Assert.IsTrue(New WiflyDiscovery().Stop())
         listener.Start()
+        Assert.IsTrue(listener.IsStart())
         Try
             Dim seen As New List(Of String)
             Dim info As ProXRDeviceInfo = Found(55555, Wifly(2106, 1), "000000000001", devices)

@@ -313,25 +313,26 @@ Public Class CaltaDex
         ''' </summary>
         Public Sub SaveFile(ByVal filename As String, ByVal data() As Byte)
             Try
-                Dim bw As New BinaryWriter(File.Open(filename, FileMode.Create))
+                Using bw As New BinaryWriter(File.Open(filename, FileMode.Create))
 
-                'write the Major Version
-                Dim Version As Integer = &H1
-                'write the Length of the Data
-                Dim Length As Integer = data.Length
-                'Write a CheckSum
-                Dim CheckSum As Integer = 0
+                    'write the Major Version
+                    Dim Version As Integer = &H1
+                    'write the Length of the Data
+                    Dim Length As Integer = data.Length
+                    'Write a CheckSum
+                    Dim CheckSum As Integer = 0
 
-                bw.Write(Version)
+                    bw.Write(Version)
 
-                bw.Write(Length)
-                bw.Write(data, 0, Length)
+                    bw.Write(Length)
+                    bw.Write(data, 0, Length)
 
-                CheckSum = GetCheckSum(data)
-                bw.Write(CheckSum)
+                    CheckSum = GetCheckSum(data)
+                    bw.Write(CheckSum)
 
-                bw.Flush()
-                bw.Close()
+                    bw.Flush()
+                    bw.Close()
+                End Using
                 ' This dumps EEPROM, not data, so the dump matches the file only when data is
                 ' EEPROM.
                 DumpEEPROM()
@@ -355,18 +356,19 @@ Public Class CaltaDex
         Public Function LoadFile(ByVal filename As String) As Byte()
             Dim v_data As Byte() = Nothing
             Try
-                Dim br As New BinaryReader(File.Open(filename, FileMode.Open))
+                Using br As New BinaryReader(File.Open(filename, FileMode.Open))
 
-                Dim Version As Integer = br.ReadInt32
-                Dim Length As Integer = br.ReadInt32
-                v_data = br.ReadBytes(Length)
-                Dim CheckSum As Integer = br.ReadInt32
+                    Dim Version As Integer = br.ReadInt32
+                    Dim Length As Integer = br.ReadInt32
+                    v_data = br.ReadBytes(Length)
+                    Dim CheckSum As Integer = br.ReadInt32
 
-                If (CheckSum <> GetCheckSum(v_data)) Then
-                    Throw New Exception("Corrupt NCD File")
-                End If
+                    If (CheckSum <> GetCheckSum(v_data)) Then
+                        Throw New Exception("Corrupt NCD File")
+                    End If
 
-                br.Close()
+                    br.Close()
+                End Using
             Catch ex As Exception
                 Throw New Exception("Corrupt NCD File")
             End Try
@@ -969,8 +971,8 @@ Public Class CaltaDex
         End Function
         ''' <summary>
         ''' Reads extended block _blockNo (00 03, low byte, high byte) into a new 16-byte array,
-        ''' with up to 10 attempts. After a checksum failure the array is dropped and reallocated on
-        ''' the next attempt, so a final checksum failure returns Nothing.
+        ''' with up to 10 attempts. After a checksum failure or a communication error the array is
+        ''' dropped and reallocated on the next attempt, so a final failure returns Nothing.
         ''' </summary>
         Public Shared Function From_EEPROM_Chip(ByRef _ncd As NCD.NCDComponent, ByVal _blockNo As UInt16) As Byte()
             Dim Result As Boolean = False
@@ -1018,6 +1020,7 @@ Public Class CaltaDex
 
                 Catch ex As Exception
                     Debug.Print("Communication Error.")
+                    x = Nothing
                     retry = 2
                 End Try
 
@@ -1084,6 +1087,7 @@ Public Class CaltaDex
 
                 Catch ex As Exception
                     Debug.Print("Communication Error.")
+                    x = Nothing
                     retry = 2
                 End Try
 
@@ -1320,7 +1324,7 @@ Public Class CaltaDex
         Next
 
         Dim crc As Integer = ncdObj.ReadByte()
-        If (crc = -1) Then
+        If (crc = -1) Or (crc <> &HFF - (sum Mod &H100)) Then
             ncdObj.Purge()
             Return Nothing
         End If
@@ -1717,7 +1721,8 @@ Public Class CaltaDex
             End Class
             ''' <summary>
             ''' Reads one receive frame (type 0x90). Valid stays False on a wrong start byte, any
-            ''' other frame type or any read that returns -1, and Addr and Data then stay Nothing.
+            ''' other frame type, any read that returns -1 or a checksum that is not 0xFF minus the
+            ''' low byte of the frame's sum, and Addr and Data then stay Nothing.
             ''' </summary>
             Public Shared Function Receive(ByRef _ncd As NCD.NCDComponent) As ZigBeeData
                 Dim x As New ZigBeeData
@@ -1765,6 +1770,7 @@ Public Class CaltaDex
                 If (reserve = -1) Then
                     Return x
                 End If
+                Dim sum As Integer = apiType + reserve
                 reserve = _ncd.ReadByte()
                 If (reserve = -1) Then
                     Return x
@@ -1786,7 +1792,8 @@ Public Class CaltaDex
                 Next
                 Dim checksum As Integer
                 checksum = _ncd.ReadByte()
-                If (checksum = -1) Then
+                sum += reserve + opt + addressData.Cast(Of Integer).Sum() + sampleData.Cast(Of Integer).Sum()
+                If (checksum = -1) Or (checksum <> &HFF - (sum Mod &H100)) Then
                     Return x
                 End If
                 Dim addressData_array(7) As Byte

@@ -24,7 +24,8 @@ Public Class ProXRDeviceInfo
     End Function
     ''' <summary>
     ''' Expects comma-separated text. With five or six fields the order is IP, MAC, port,
-    ''' description, firmware, and a sixth field is ignored. Any other count needs at least five
+    ''' description, firmware, a sixth field is ignored, and True is returned once all are read
+    ''' (a port that is not a number gives False). Any other count needs at least five
     ''' fields and returns True only when the fifth is "---"; fewer fields throw inside the Try and
     ''' give False.
     ''' </summary>
@@ -40,6 +41,7 @@ Public Class ProXRDeviceInfo
                 Me.Mac = Sinfo(1)
                 Me.DeviceInfo = Sinfo(3)
                 Me.FirmwareVersion = Sinfo(4)
+                Result = True
             Catch
                 Result = False
             End Try
@@ -50,6 +52,7 @@ Public Class ProXRDeviceInfo
                 Me.Mac = Sinfo(1)
                 Me.DeviceInfo = Sinfo(3)
                 Me.FirmwareVersion = Sinfo(4)
+                Result = True
             Catch
                 Result = False
             End Try

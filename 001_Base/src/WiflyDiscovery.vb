@@ -11,7 +11,7 @@ Public Class WiflyDiscovery
     Dim ListenSocket As Socket = Nothing
 
     Public Function IsStart() As Boolean
-        Return mThread IsNot Nothing
+        Return mWiflyThread IsNot Nothing
     End Function
 
     Public Function Start() As Boolean
@@ -65,7 +65,7 @@ Public Class WiflyDiscovery
                         Dim info As New ProXRDeviceInfo
                         info.IP = localEndPoint.Address.ToString()
 
-                        Dim StrFirmware As Byte() = New Byte(26) {}
+                        Dim StrFirmware As Byte() = New Byte(25) {}
                         Array.Copy(rcvData, 32, StrFirmware, 0, 26)
                         Dim FirmwareVersion As String = Encoding.UTF7.GetString(StrFirmware)
 
@@ -75,7 +75,7 @@ Public Class WiflyDiscovery
                         info.Port = Sport * 256 + rcvData(9)        '''Changed for 16 bit port
 
 
-                        Dim StrDeviceInfo As Byte() = New Byte(32) {}
+                        Dim StrDeviceInfo As Byte() = New Byte(31) {}
                         Array.Copy(rcvData, 60, StrDeviceInfo, 0, 32)
                         info.DeviceInfo = Encoding.UTF7.GetString(StrDeviceInfo)
                         ' The MAC comes from bytes 110 to 115 as twelve uppercase hex digits with

@@ -52,20 +52,21 @@ Partial Public Class CaltaDex
         ''' </summary>
         Public Sub SaveFile(ByVal filename As String, ByVal data As Byte())
             Try
-                Dim writer As New BinaryWriter(File.Open(filename, FileMode.Create))
-                Dim headerType As Integer = 1
-                Dim headerLen As Integer = data.Length
-                Dim headerOffset As Integer = 0
+                Using writer As New BinaryWriter(File.Open(filename, FileMode.Create))
+                    Dim headerType As Integer = 1
+                    Dim headerLen As Integer = data.Length
+                    Dim headerOffset As Integer = 0
 
-                writer.Write(headerType)
-                writer.Write(headerLen)
-                writer.Write(data, headerOffset, headerLen)
-                ' This checksum is a full Int32 sum, not the 8-bit sum used on the wire. 256 bytes
-                ' of 255 give 65280, so it cannot overflow at this size.
-                Dim checksum As Integer = GetCheckSum(data)
-                writer.Write(checksum)
-                writer.Flush()
-                writer.Close()
+                    writer.Write(headerType)
+                    writer.Write(headerLen)
+                    writer.Write(data, headerOffset, headerLen)
+                    ' This checksum is a full Int32 sum, not the 8-bit sum used on the wire. 256
+                    ' bytes of 255 give 65280, so it cannot overflow at this size.
+                    Dim checksum As Integer = GetCheckSum(data)
+                    writer.Write(checksum)
+                    writer.Flush()
+                    writer.Close()
+                End Using
                 ' The dump prints the EEPROM field, whatever array was passed as data.
                 DumpEEPROM()
 
@@ -88,17 +89,18 @@ Partial Public Class CaltaDex
             Dim d As Byte() = Nothing
             Try
 
-                Dim reader As New BinaryReader(File.Open(filename, FileMode.Open))
-                Dim headerType As Integer = reader.ReadInt32()
-                Dim headerLen As Integer = reader.ReadInt32()
-                d = reader.ReadBytes(headerLen)
-                Dim checkSum As Integer = reader.ReadInt32()
-                ' Must use the same Int32 sum that SaveFile writes, or every file will be
-                ' rejected.
-                If checkSum <> GetCheckSum(d) Then
-                    Throw New Exception("Corrupt ALDAVO File")
-                End If
-                reader.Close()
+                Using reader As New BinaryReader(File.Open(filename, FileMode.Open))
+                    Dim headerType As Integer = reader.ReadInt32()
+                    Dim headerLen As Integer = reader.ReadInt32()
+                    d = reader.ReadBytes(headerLen)
+                    Dim checkSum As Integer = reader.ReadInt32()
+                    ' Must use the same Int32 sum that SaveFile writes, or every file will be
+                    ' rejected.
+                    If checkSum <> GetCheckSum(d) Then
+                        Throw New Exception("Corrupt ALDAVO File")
+                    End If
+                    reader.Close()
+                End Using
             Catch ex As Exception
                 Throw New Exception("Corrupt ALDAVO File")
             End Try
@@ -281,7 +283,8 @@ Partial Public Class CaltaDex
         End Function
         ''' <summary>
         ''' Sends 00 03 with the block id low byte first, then reads 16 bytes and a checksum byte,
-        ''' with at most 10 attempts. Returns Nothing when every attempt fails its checksum.
+        ''' with at most 10 attempts. Returns Nothing when every attempt fails its checksum or its
+        ''' reading.
         ''' </summary>
         Public Shared Function From_EEPROM_Chip(ByRef _aldavo As NCD.NCDComponent, _
                                        ByVal _blockNo As UInt16) As Byte()
@@ -297,8 +300,8 @@ Partial Public Class CaltaDex
                     Debug.Print("Port is not opened")
                     Return Nothing
                 End If
-                ' A checksum mismatch sets result to Nothing, so it is reallocated before the next
-                ' attempt reads into it.
+                ' A checksum mismatch or a communication error sets result to Nothing, so it is
+                ' reallocated before the next attempt reads into it.
                 If result Is Nothing Then
                     ReDim result(15)
                 End If
@@ -325,6 +328,7 @@ Partial Public Class CaltaDex
 
                 Catch ex As Exception
                     Debug.Print("Communication Error.")
+                    result = Nothing
                     retryer = 2
                 End Try
                 If Not retryer = 0 Then
