@@ -1,6 +1,6 @@
 Imports CaltaDex = Base.CaltaDex
 
-''' <summary>Jobs J6 to J14: Base's CaltaDex routines against the controller stand-in.</summary>
+''' <summary>Base's CaltaDex routines against the controller stand-in.</summary>
 Public Class BaseCaltaDexTests
     Inherits ControllerFixture
 
@@ -94,7 +94,7 @@ Public Class BaseCaltaDexTests
     End Sub
 End Class
 
-''' <summary>Jobs J10 and J11: Base's EEPROM image files and transfers.</summary>
+''' <summary>Base's EEPROM image files and transfers.</summary>
 Public Class BaseEepromTests
     Inherits ControllerFixture
 
@@ -211,7 +211,7 @@ Public Class BaseEepromTests
     End Sub
 End Class
 
-''' <summary>Jobs J12 to J14: I2C, radio frames and the helpers.</summary>
+''' <summary>I2C, radio frames and the helpers.</summary>
 Public Class BaseDeviceTests
     Inherits ControllerFixture
 

@@ -1,6 +1,6 @@
 Imports ControllerStandIn
 
-''' <summary>Jobs J2, J3, J4 and J5: the main window, its connection dialog and the relay buttons.</summary>
+''' <summary>The main window, its connection dialog and the relay buttons.</summary>
 Public Class BaseProgramTests
     Inherits ControllerFixture
 

@@ -1,6 +1,6 @@
 Imports CaltaDex = ConfigurationUtility.CaltaDex
 
-''' <summary>Jobs J15 to J18: ConfigurationUtility's CaltaDex against the controller stand-in.</summary>
+''' <summary>ConfigurationUtility's CaltaDex against the controller stand-in.</summary>
 Public Class ConfigurationUtilityTests
     Inherits ControllerFixture
 

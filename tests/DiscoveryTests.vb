@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports Base
 
-''' <summary>Job J4: the devices that the connection dialog discovers on the network.</summary>
+''' <summary>The devices that the connection dialog discovers on the network.</summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class DiscoveryTests
     Private Shared Sub Send(ByVal port As Integer, ByVal datagram As Byte())
