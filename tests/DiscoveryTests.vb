@@ -47,12 +47,12 @@ Public Class DiscoveryTests
     Public Sub AnnouncementTextsAreParsed()
         Dim info As New ProXRDeviceInfo()
         info.Parse(Text("10.0.0.5,00AABB,2102,ProXR,3.1"))
-        Assert.AreEqual({"10.0.0.5", "00AABB", "ProXR", "3.1"}, info.GetDescripation())
+        Assert.AreEqual({"10.0.0.5", "00AABB", "ProXR", "3.1"}, info.GetDescription())
         Assert.AreEqual(2102, info.Port)
         info.Parse(Text("10.0.0.5,00AABB,2103,ProXR,3.1,more"))
         Assert.AreEqual(2103, info.Port)
         Assert.IsTrue(info.Parse(Text("10.0.0.6:2104,00CCDD,WiNet,1.2,---,,")))
-        Assert.AreEqual({"10.0.0.6:2104", "00CCDD", "WiNet", "1.2"}, info.GetDescripation())
+        Assert.AreEqual({"10.0.0.6:2104", "00CCDD", "WiNet", "1.2"}, info.GetDescription())
         Assert.AreEqual(2104, info.Port)
         Assert.IsFalse(New ProXRDeviceInfo().Parse(Text("10.0.0.7,00EEFF")))
     End Sub
@@ -64,7 +64,7 @@ Public Class DiscoveryTests
         listener.Start()
         Try
             Dim info As ProXRDeviceInfo = Found(13000, Text("127.0.0.1:2105,00AABB,Relay,2.0,---,,"), "00AABB", devices)
-            Assert.AreEqual({"127.0.0.1:2105", "00AABB", "Relay", "2.0"}, info.GetDescripation())
+            Assert.AreEqual({"127.0.0.1:2105", "00AABB", "Relay", "2.0"}, info.GetDescription())
             Assert.AreEqual(2105, info.Port)
         Finally
             listener.Stop()

@@ -11,7 +11,7 @@ Public Class ProXRDeviceInfo
         Return True
     End Function
 
-    Public Function GetDescripation() As String()
+    Public Function GetDescription() As String()
         Return {IP, Mac, DeviceInfo, FirmwareVersion}
     End Function
 

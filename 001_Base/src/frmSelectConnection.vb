@@ -109,7 +109,7 @@ Public Class frmSelectConnection
 
     Private Sub AppendToListView(ByVal info As ProXRDeviceInfo)
 
-        Dim item As New ListViewItem(info.GetDescripation())
+        Dim item As New ListViewItem(info.GetDescription())
         listViewDevices.Items.Add(item)
         rdProXRServer.Enabled = True
         listViewDevices.Enabled = True
@@ -120,7 +120,7 @@ Public Class frmSelectConnection
         ' Replacing the item discards its selection, so the old state is copied back onto the new
         ' item.
         Dim selected As Boolean = listViewDevices.Items(id).Selected
-        listViewDevices.Items(id) = New ListViewItem(info.GetDescripation())
+        listViewDevices.Items(id) = New ListViewItem(info.GetDescription())
         listViewDevices.Items(id).Selected = selected
     End Sub
 
