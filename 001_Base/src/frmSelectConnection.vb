@@ -64,7 +64,7 @@ Public Class frmSelectConnection
     End Property
 
 
-    Dim ncdObj As UDPNetwork = Nothing
+    Dim udpObj As UDPNetwork = Nothing
     Dim wiflyObj As WiflyDiscovery = Nothing
     Dim mDeviceList As New ArrayList()
     Dim mSerialPortInfos As NCD.SerialDeviceInfo()
@@ -176,9 +176,9 @@ Public Class frmSelectConnection
     Private Sub frmSelectConnection_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         FillComPortList()
 
-        ncdObj = New UDPNetwork()
-        ncdObj.OnGetIpAndMac = New UpdateMessageHandler(AddressOf OnGetIpAndMac)
-        ncdObj.Start()
+        udpObj = New UDPNetwork()
+        udpObj.OnGetIpAndMac = New UpdateMessageHandler(AddressOf OnGetIpAndMac)
+        udpObj.Start()
 
         wiflyObj = New WiflyDiscovery()
         wiflyObj.OnGetIpAndMac = New UpdateMessageHandler(AddressOf OnGetIpAndMac)
@@ -191,7 +191,7 @@ Public Class frmSelectConnection
     Private Sub frmSelectConnection_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
 
 
-        ncdObj.[Stop]()
+        udpObj.[Stop]()
         wiflyObj.[Stop]()
 
     End Sub
