@@ -162,28 +162,24 @@ Public Class CaltaDex
             ' Probes at the current rate, then at 57600, then at 9600, and counts a reply of 0x55
             ' or 0x56 as contact. On failure the component is left at 9600.
             Dim Result As Boolean
-            Dim Connected As Boolean = False
-            Dim BaudRate As Integer = 0
+            Dim Status As Integer = 0
             ' The first reply of each pair is overwritten without being checked; only the second
             ' is judged.
-            BaudRate = Test_2WAY_RAW(_ncd)
-            BaudRate = Test_2WAY_RAW(_ncd)
-            If (BaudRate = &H55) Or (BaudRate = &H56) Then
-                Connected = True
+            Status = Test_2WAY_RAW(_ncd)
+            Status = Test_2WAY_RAW(_ncd)
+            If (Status = &H55) Or (Status = &H56) Then
                 Result = True
             Else
                 _ncd.BaudRate = 57600
-                BaudRate = Test_2WAY_RAW(_ncd)
-                BaudRate = Test_2WAY_RAW(_ncd)
-                If (BaudRate = &H55) Or (BaudRate = &H56) Then
-                    Connected = True
+                Status = Test_2WAY_RAW(_ncd)
+                Status = Test_2WAY_RAW(_ncd)
+                If (Status = &H55) Or (Status = &H56) Then
                     Result = True
                 Else
                     _ncd.BaudRate = 9600
-                    BaudRate = Test_2WAY_RAW(_ncd)
-                    BaudRate = Test_2WAY_RAW(_ncd)
-                    If (BaudRate = &H55) Or (BaudRate = &H56) Then
-                        Connected = True
+                    Status = Test_2WAY_RAW(_ncd)
+                    Status = Test_2WAY_RAW(_ncd)
+                    If (Status = &H55) Or (Status = &H56) Then
                         Result = True
                     End If
                 End If
@@ -196,18 +192,17 @@ Public Class CaltaDex
             ' Sends FE F6 and reads four reply bytes, but only the first is judged, and 0x40 to
             ' 0x45 is accepted. Any other value shows a message and returns False.
             Dim Result As Boolean = False
-            Dim BaudRate As Integer = 0
             _ncd.Purge()
             System.Threading.Thread.Sleep(10)
             CaltaDex.WriteBytes(_ncd, 1, &HFE, &HF6)
             _ncd.SetTcpWritePace(1)
             _ncd.Flush()
             System.Threading.Thread.Sleep(10)
-            Dim GHI1 As Integer = _ncd.ReadByte()
-            Dim GHI2 As Integer = _ncd.ReadByte()
-            Dim GHI3 As Integer = _ncd.ReadByte()
-            Dim GHI4 As Integer = _ncd.ReadByte()
-            If GHI1 >= &H40 And GHI1 <= &H45 Then
+            Dim Code As Integer = _ncd.ReadByte()
+            Dim Id As Integer = _ncd.ReadByte()
+            Dim Major As Integer = _ncd.ReadByte()
+            Dim Minor As Integer = _ncd.ReadByte()
+            If Code >= &H40 And Code <= &H45 Then
                 Result = True
             Else
                 MsgBox("This software is not designed to work with the controller you are using.")
@@ -216,15 +211,14 @@ Public Class CaltaDex
         End Function
         'Test Communication with the device and see if in the device is in conf mode
         Public Shared Function Test_2WAY_RAW(ByRef _ncd As NCD.NCDComponent) As Integer
-            ' Sends FE 21 and returns the single reply byte. This is a status byte, not a baud
-            ' rate: 0x55 means runtime mode and 0x56 means program mode, as
-            ' Test_For_Configuration_Mode reports.
+            ' Sends FE 21 and returns the single reply byte, a status byte: 0x55 means runtime mode
+            ' and 0x56 means program mode, as Test_For_Configuration_Mode reports.
             _ncd.Purge()
             CaltaDex.WriteBytes(_ncd, 1, &HFE, &H21)
             _ncd.SetTcpWritePace(1)
             _ncd.Flush()
-            Dim GHI1 As Integer = _ncd.ReadByte()
-            Return GHI1
+            Dim Status As Integer = _ncd.ReadByte()
+            Return Status
         End Function
 
         ''' <summary>
@@ -237,15 +231,15 @@ Public Class CaltaDex
             If (_ncd.IsOpen = False) Then
                 Return False
             End If
-            Dim BaudRate As Integer
+            Dim Status As Integer
             While 1
                 _ncd.Purge()
                 CaltaDex.WriteBytes(_ncd, 1, &HFE, &H21)
                 _ncd.SetTcpWritePace(1)
                 _ncd.Flush()
-                BaudRate = _ncd.ReadByte()
-                Debug.Print("Result of Communications " + BaudRate.ToString)
-                If (BaudRate = &H55) Or (BaudRate = &H56) Then
+                Status = _ncd.ReadByte()
+                Debug.Print("Result of Communications " + Status.ToString)
+                If (Status = &H55) Or (Status = &H56) Then
                     Exit While
                 End If
                 Retry += 1
@@ -254,13 +248,13 @@ Public Class CaltaDex
                 End If
             End While
 
-            If (BaudRate = &H55) Then
+            If (Status = &H55) Then
                 MsgBox("Cannot Save.  Controller is in Runtime Mode and Must be Set to Program Mode.  Move PGM/RUN Jumpter to PGM positon and Try Again.")
                 Result = False
                 Return Result
             End If
 
-            If (BaudRate = &H56) Then
+            If (Status = &H56) Then
                 Debug.Print("Controller is ready for this program.")
                 Result = True
                 Return Result
