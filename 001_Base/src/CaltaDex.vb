@@ -763,7 +763,7 @@ Public Class CaltaDex
 
                     Dim i As Integer
                     Dim _checksum As Integer = 0
-                    Dim calcedCheckSum As Byte
+                    Dim receivedCheckSum As Byte
 
                     For i = 0 To 15
                         EEPROM((i + (_block * 16))) = _ncd.ReadByte()
@@ -772,8 +772,8 @@ Public Class CaltaDex
                     Next
                     _checksum = _checksum And &HFF
 
-                    calcedCheckSum = _ncd.ReadByte()
-                    If calcedCheckSum = _checksum Then
+                    receivedCheckSum = _ncd.ReadByte()
+                    If receivedCheckSum = _checksum Then
                         Debug.Print("CORRECT" + _block.ToString)
                         Result = True
                         retry = 0
@@ -823,7 +823,7 @@ Public Class CaltaDex
                     _ncd.Flush()
                     Dim i As Integer
                     Dim _checksum As Integer = 0
-                    Dim calcedCheckSum As Byte
+                    Dim receivedCheckSum As Byte
 
                     For i = 0 To 15
                         EEPROM((i + (_block * 16))) = _ncd.ReadByte()
@@ -831,8 +831,8 @@ Public Class CaltaDex
                     Next
                     _checksum = _checksum And &HFF
 
-                    calcedCheckSum = _ncd.ReadByte()
-                    If calcedCheckSum = _checksum Then
+                    receivedCheckSum = _ncd.ReadByte()
+                    If receivedCheckSum = _checksum Then
                         Debug.Print("CORRECT" + _block.ToString)
                         Result = True
                         retry = 0
@@ -882,7 +882,7 @@ Public Class CaltaDex
                 DELA()
                 Dim i As Integer
                 Dim _checksum As Integer = 0
-                Dim calcedCheckSum As Byte
+                Dim receivedCheckSum As Byte
 
                 For i = 0 To 15
                     x(i) = _ncd.ReadByte()
@@ -890,8 +890,8 @@ Public Class CaltaDex
                 Next
                 _checksum = _checksum And &HFF
 
-                calcedCheckSum = _ncd.ReadByte()
-                If calcedCheckSum = _checksum Then
+                receivedCheckSum = _ncd.ReadByte()
+                If receivedCheckSum = _checksum Then
                     Debug.Print("CORRECT" + _block.ToString)
 
                 Else
@@ -993,7 +993,7 @@ Public Class CaltaDex
 
                     Dim i As Integer
                     Dim _checksum As Integer = 0
-                    Dim calcedCheckSum As Byte
+                    Dim receivedCheckSum As Byte
 
                     For i = 0 To 15
                         x(i) = _ncd.ReadByte()
@@ -1001,8 +1001,8 @@ Public Class CaltaDex
                     Next
                     _checksum = _checksum And &HFF
 
-                    calcedCheckSum = _ncd.ReadByte()
-                    If calcedCheckSum = _checksum Then
+                    receivedCheckSum = _ncd.ReadByte()
+                    If receivedCheckSum = _checksum Then
                         Debug.Print("CORRECT")
                         Result = True
                         retry = 0
@@ -1060,7 +1060,7 @@ Public Class CaltaDex
 
                     Dim i As Integer
                     Dim _checksum As Integer = 0
-                    Dim calcedCheckSum As Byte
+                    Dim receivedCheckSum As Byte
 
                     For i = 0 To 15
                         x(i) = _ncd.ReadByte()
@@ -1068,8 +1068,8 @@ Public Class CaltaDex
                     Next
                     _checksum = _checksum And &HFF
 
-                    calcedCheckSum = _ncd.ReadByte()
-                    If calcedCheckSum = _checksum Then
+                    receivedCheckSum = _ncd.ReadByte()
+                    If receivedCheckSum = _checksum Then
                         Debug.Print("CORRECT")
                         Result = True
                         retry = 0
@@ -1343,7 +1343,6 @@ Public Class CaltaDex
         LastRecString = ""
         Dim l As New System.Collections.ArrayList
         Dim length_ As Integer
-        Dim bytesRead As Integer = 0
         Dim placeHolder As Integer
 
         If (UsingAPI = True) Then
@@ -1381,7 +1380,6 @@ Public Class CaltaDex
             For i = 0 To 255
                 Dim a As Integer = ncdObj.ReadByte()
                 If a = -1 Then
-                    bytesRead = i + 1
                     Exit For
                 End If
                 l.Add(a)
@@ -1777,9 +1775,9 @@ Public Class CaltaDex
                 ' The length counts the type byte, 8 address bytes, 2 reserved bytes and the
                 ' options byte, so the payload is msgLength - 12 bytes.
                 For i = 1 To msgLength - 12
-                    Dim glm As Integer = _ncd.ReadByte()
-                    If (glm <> -1) Then
-                        sampleData.Add(glm)
+                    Dim dataByte As Integer = _ncd.ReadByte()
+                    If (dataByte <> -1) Then
+                        sampleData.Add(dataByte)
                     Else
                         Return x
                     End If
