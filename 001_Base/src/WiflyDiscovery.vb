@@ -52,11 +52,9 @@ Public Class WiflyDiscovery
             While True
                 Thread.Sleep(100)
 
-                Dim count As Integer = 0
-
                 ' ReceiveFrom blocks until a datagram arrives and overwrites localEndPoint with
                 ' the sender's address, which is why it gives the device IP below.
-                count = count + ListenSocket.ReceiveFrom(rcvData, localEndPoint)
+                Dim count As Integer = ListenSocket.ReceiveFrom(rcvData, localEndPoint)
 
                 ' Only datagrams of exactly 120 bytes are decoded; any other length is dropped
                 ' silently.
@@ -109,7 +107,6 @@ Public Class WiflyDiscovery
 
             While True
                 Thread.Sleep(2000)
-                Dim ack As Integer = AcceptSocket.Available
 
                 ' Waits up to 15 seconds for data; on timeout the outer loop starts again after
                 ' its 2-second pause.
