@@ -45,7 +45,6 @@ Partial Public Class CaltaDex
         End Function
         Public Shared Function Test_Compatibility(ByRef _aldavo As NCD.NCDComponent) As Boolean
             Dim result As Boolean = False
-            Dim data As Integer = 0
             Dim code As Integer
             Dim id As Integer
             Dim major As Integer
@@ -87,7 +86,6 @@ Partial Public Class CaltaDex
             Dim result As Boolean = False
             Dim status As Integer
             Dim i As Integer = 0
-            Dim data() As Byte
             If _aldavo.IsOpen = False Then
                 Return False
             End If

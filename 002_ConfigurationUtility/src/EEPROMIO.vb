@@ -146,8 +146,8 @@ Partial Public Class CaltaDex
         Private Function GetDefaultALDAVOFileFolder() As String
             Dim exeAssy As Reflection.Assembly
             exeAssy = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim strExeFileName As String = Path.GetDirectoryName(exeAssy.ManifestModule.FullyQualifiedName)
-            Return strExeFileName
+            Dim folder As String = Path.GetDirectoryName(exeAssy.ManifestModule.FullyQualifiedName)
+            Return folder
 
         End Function
         Private Function GetDefaultALDAVOFilePath()
@@ -174,7 +174,6 @@ Partial Public Class CaltaDex
             Do
                 result = False
                 Dim i As Integer
-                Dim b As Byte()
                 If _aldavo.IsOpen = False Then
                     Debug.Print("Port is not opened")
                     Return result
@@ -289,13 +288,11 @@ Partial Public Class CaltaDex
         Public Shared Function From_EEPROM_Chip(ByRef _aldavo As NCD.NCDComponent, _
                                        ByVal _blockNo As UInt16) As Byte()
             Dim result As Byte()
-            Dim ackresult As Byte
+            Dim check As Byte
             Dim retryer As Integer = 0
-            Dim b As Boolean = False
             Dim count As Integer = 0
             ReDim result(15)
             Do
-                Dim data() As Byte
                 If _aldavo.IsOpen = False Then
                     Debug.Print("Port is not opened")
                     Return Nothing
@@ -315,10 +312,9 @@ Partial Public Class CaltaDex
                         sum += result(i)
                     Next
                     sum = sum And &HFF
-                    ackresult = _aldavo.ReadByte()
-                    If ackresult = sum Then
+                    check = _aldavo.ReadByte()
+                    If check = sum Then
                         Debug.Print("CORRECT")
-                        b = True
                         retryer = 0
                     Else
                         Debug.Print("ERROR: CHECKSUM")
@@ -355,7 +351,6 @@ Partial Public Class CaltaDex
             Do
                 result = False
                 Dim i As Integer
-                Dim data As Byte()
 
                 If _aldavo.IsOpen = False Then
                     Debug.Print("Port is not opened")
