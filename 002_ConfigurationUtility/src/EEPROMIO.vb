@@ -201,7 +201,7 @@ Partial Public Class CaltaDex
                     ' Only the low byte of the sum is sent. Sixteen bytes of 0x20 sum to 512,
                     ' which is sent as 0x00.
                     sum = sum And &HFF
-                    _aldavo.WriteByte(CType(sum, Byte))
+                    _aldavo.WriteByte(sum)
                 Else
                     Dim sum As Integer = 0
                     Dim data(19) As Byte
@@ -214,7 +214,7 @@ Partial Public Class CaltaDex
                         sum += EEPROM(i + _block * 16)
                     Next
                     sum = sum And &HFF
-                    data(19) = CType(sum, Byte)
+                    data(19) = sum
                     ' On the other path the whole 20-byte frame is sent at 3 ms per byte. The 1 s
                     ' wait then gives the controller time to answer before the acknowledgement is
                     ' read.
@@ -241,8 +241,8 @@ Partial Public Class CaltaDex
         End Function
         ''' <summary>
         ''' Uses command 00 04 with a 16-bit block id sent low byte first; block 300 goes out as
-        ''' 0x2C, 0x01. CType throws OverflowException for ids outside 0 to 65535. blockData needs
-        ''' at least 16 bytes.
+        ''' 0x2C, 0x01. Converting throws OverflowException for ids outside 0 to 65535. blockData
+        ''' needs at least 16 bytes.
         ''' </summary>
         Public Shared Function To_EEPROM_Chip(ByRef _aldavo As NCD.NCDComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
             Dim result As Boolean
@@ -255,7 +255,7 @@ Partial Public Class CaltaDex
                     Debug.Print("Port is not opened")
                     Return result
                 End If
-                WriteBytes(_aldavo, 2, &H0, &H4, Math.GetLSB(CType(_blockId, UInt16)), Math.GetMSB(CType(_blockId, UInt16)))
+                WriteBytes(_aldavo, 2, &H0, &H4, Math.GetLSB(_blockId), Math.GetMSB(_blockId))
                 DELA()
                 Dim sum As Integer = 0
                 Dim index As Integer = 0
@@ -265,7 +265,7 @@ Partial Public Class CaltaDex
                     sum += blockData(index)
                 Next
                 sum = sum And &HFF
-                _aldavo.WriteByte(CType(sum, Byte))
+                _aldavo.WriteByte(sum)
 
                 ackresult = _aldavo.ReadByte()
                 If ackresult = &H55 Then
@@ -369,7 +369,7 @@ Partial Public Class CaltaDex
                     sum += EEPROM(i + _block * 16)
                 Next
                 sum = sum And &HFF
-                _aldavo.WriteByte(CType(sum, Byte))
+                _aldavo.WriteByte(sum)
 
                 ackresult = _aldavo.ReadByte()
                 If ackresult = &H55 Then
@@ -472,8 +472,8 @@ Partial Public Class CaltaDex
             End Try
         End Function
         ''' <summary>
-        ''' A single attempt with no retry. CType throws OverflowException for block ids outside 0
-        ''' to 255.
+        ''' A single attempt with no retry. Converting throws OverflowException for block ids outside
+        ''' 0 to 255.
         ''' </summary>
         Public Shared Function WriteBlock(ByRef _aldavo As NCD.NCDComponent, ByVal _blockId As Integer, ByVal blockData As Byte()) As Boolean
             Dim result As Boolean = False
@@ -482,7 +482,7 @@ Partial Public Class CaltaDex
                 Return result
             End If
             _aldavo.Purge()
-            WriteBytes(_aldavo, 2, &H0, &H2, CType(_blockId, Byte))
+            WriteBytes(_aldavo, 2, &H0, &H2, _blockId)
             If _aldavo.UsingComPort Then
                 'Special code for Com Ports because of the FT2232 device.
                 Dim sum As Integer = 0
@@ -493,7 +493,7 @@ Partial Public Class CaltaDex
                     sum += blockData(index)
                 Next
                 sum = sum And &HFF
-                _aldavo.WriteByte(CType(sum, Byte))
+                _aldavo.WriteByte(sum)
             Else
                 Dim sum As Integer = 0
                 ' The checksum below covers only indices 0 to 15 of blockData.
@@ -503,7 +503,7 @@ Partial Public Class CaltaDex
                     sum += blockData(index)
                 Next
                 sum = sum And &HFF
-                _aldavo.WriteByte(CType(sum, Byte))
+                _aldavo.WriteByte(sum)
             End If
 
             Dim ackresult As Integer = _aldavo.ReadByte()

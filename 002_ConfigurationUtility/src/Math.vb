@@ -30,7 +30,7 @@ Partial Public Class CaltaDex
             If pos > 7 Then
                 Throw New System.ArgumentOutOfRangeException("Position", pos, "Position should range from 0 to 7")
             End If
-            Return SetBit(v, pos, CType(bitValue, Byte))
+            Return SetBit(v, pos, bitValue)
         End Function
         ''' <summary>
         ''' Returns 0 or 1, not the bit's weight.
@@ -58,7 +58,7 @@ Partial Public Class CaltaDex
             If (result > 0) Then
                 result = 1
             End If
-            Return CType(result, Byte)
+            Return result
         End Function
         ''' <summary>
         ''' Also writes the result back through v.
@@ -110,7 +110,7 @@ Partial Public Class CaltaDex
             Dim result As String = String.Empty
             Dim x As Integer = 0
             For x = 0 To 7
-                If GetBit(V, CType(x, Byte)) = 0 Then
+                If GetBit(V, x) = 0 Then
                     result += "0"
                 Else
                     result += "1"
@@ -121,20 +121,17 @@ Partial Public Class CaltaDex
         Public Shared Function BinaryStringToDec(ByVal V As String) As Byte
             ' Convert.ToByte reads the most significant digit first, so "10000000" gives 128; this
             ' does not invert DecToBinaryString. Throws on non-binary digits or values above 255.
-            Dim result As Byte = (Convert.ToByte(V, 2))
-            Return result
+            Return Convert.ToByte(V, 2)
         End Function
 
         Public Shared Function DecToHexString(ByVal V As Byte) As String
-            Dim result As String = V.ToString("X2")
-            Return result
+            Return V.ToString("X2")
         End Function
 
         Public Shared Function HexStringToDec(ByVal V As String) As Byte
             ' Takes bare hex digits with no prefix; "1F" gives 31. Values above FF throw
             ' OverflowException.
-            Dim result As Byte = Byte.Parse(V, Globalization.NumberStyles.AllowHexSpecifier)
-            Return result
+            Return Byte.Parse(V, Globalization.NumberStyles.AllowHexSpecifier)
         End Function
 
         ''' <summary>
@@ -144,13 +141,13 @@ Partial Public Class CaltaDex
         Public Shared Function ConvertToBCD(ByVal v As Byte) As Byte
             Dim msd As Byte = System.Math.Floor(v / 10)
             Dim lsd As Byte = v Mod 10
-            Return CType(msd * 16 + lsd, Byte)
+            Return msd * 16 + lsd
         End Function
         Public Shared Function ConvertFromBCD(ByVal v As Byte) As Byte
             ' &H42 gives 42. The largest input, &HFF, gives 165, which still fits a Byte.
-            Dim msd As Byte = CType(System.Math.Floor(v / 16), Byte)
+            Dim msd As Byte = System.Math.Floor(v / 16)
             Dim lsd As Byte = v Mod 16
-            Return CByte(msd * 10 + lsd)
+            Return msd * 10 + lsd
         End Function
     End Class
 
