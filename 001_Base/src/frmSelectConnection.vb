@@ -208,7 +208,7 @@ Public Class frmSelectConnection
             If listViewDevices.SelectedItems(0).Text.Contains(":") Then
                 Dim parts As String() = listViewDevices.SelectedItems(0).Text.Split(":"c)
                 IPAddress = parts(0)
-                PortNumber = Integer.Parse(listViewDevices.SelectedItems(0).Text.Split(":"c)(1))
+                PortNumber = Integer.Parse(parts(1))
             Else
 
                 ' WiNet devices are used through their web page, so the dialog stays open.
