@@ -67,10 +67,10 @@ Public Class WiflyDiscovery
                         Array.Copy(rcvData, 32, StrFirmware, 0, 26)
                         Dim FirmwareVersion As String = Encoding.UTF7.GetString(StrFirmware)
 
-                        Dim Sport As Integer = rcvData(8)
+                        Dim portMsb As Integer = rcvData(8)
                         ' The port is big-endian in bytes 8 and 9, e.g. 8 and 53 give 8 * 256 + 53
                         ' = 2101.
-                        info.Port = Sport * 256 + rcvData(9)        '''Changed for 16 bit port
+                        info.Port = portMsb * 256 + rcvData(9)        '''Changed for 16 bit port
 
 
                         Dim StrDeviceInfo As Byte() = New Byte(31) {}
